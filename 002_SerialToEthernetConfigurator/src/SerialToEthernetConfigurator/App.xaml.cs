@@ -1,6 +1,7 @@
 using System;
 using System.Linq;
 using System.Windows;
+using SerialToEthernetConfigurator.Model;
 
 namespace SerialToEthernetConfigurator
 {
@@ -29,6 +30,13 @@ namespace SerialToEthernetConfigurator
                 UninstallAllConnectionsOnly = true;
             }
 
+            // Closes every SEC connection and ends without loading the main window.
+            if (UninstallAllConnectionsOnly)
+            {
+                new AppLogic().CloseAllConnections();
+                StartupUri = null;
+                Shutdown();
+            }
 
         }
 
