@@ -44,5 +44,15 @@ namespace SerialToEthernetConfigurator.Tests
             Assert.Contains("four", Read(1));
             Assert.DoesNotContain("one", Read(1));
         }
+
+        [Fact]
+        public void ABadFormatLeavesTheFileFreeForTheNextEntry()
+        {
+            Log.Configure(new Log.Config { LogPath = folder, VerbosityLevel = Log.Verbosity.INFO, PoolSize = 3, MaxSize = 1000 });
+
+            Assert.Throws<FormatException>(() => Log.WriteLine(Log.Verbosity.INFO, "{oops}"));
+            Log.WriteLine(Log.Verbosity.INFO, "next");
+            Assert.Contains("INFO\tnext", Read(1));
+        }
     }
 }

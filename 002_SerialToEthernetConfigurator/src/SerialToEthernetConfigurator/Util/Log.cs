@@ -113,11 +113,12 @@ namespace SerialToEthernetConfigurator.Util
                     }
                 }
 
-                StreamWriter writer = File.AppendText(filePath);
-                // format goes through String.Format, so a message containing literal braces throws
-                // FormatException.
-                writer.WriteLine(DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss.ffff") + "  " + level.ToString() + "\t" + String.Format(format, args));
-                writer.Close();
+                using (StreamWriter writer = File.AppendText(filePath))
+                {
+                    // format goes through String.Format, so a message containing literal braces throws
+                    // FormatException; the writer is closed all the same.
+                    writer.WriteLine(DateTime.Now.ToString("yyyy-MM-dd HH:mm:ss.ffff") + "  " + level.ToString() + "\t" + String.Format(format, args));
+                }
             }
         }
     }

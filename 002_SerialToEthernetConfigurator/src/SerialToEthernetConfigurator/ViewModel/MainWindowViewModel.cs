@@ -155,20 +155,20 @@ namespace SerialToEthernetConfigurator.ViewModel
     private void ApplyEditedFields()
     {
 
-      // Use bitwise or to accumulate whether any setting was stored after all settings are tried
+      // Use bitwise or to accumulate whether any edited setting failed, after all settings are tried
       Boolean anyFailure = false;
 
       // Try to store server address in registry
-      anyFailure |= this.SetServerAddressKey();
+      anyFailure |= !this.SetServerAddressKey();
 
       // Try to store port in registry
-      anyFailure |= this.SetPortKey();
+      anyFailure |= !this.SetPortKey();
 
       // Try to store virtual port in registry
-      anyFailure |= this.SetVirtualPortKey();
+      anyFailure |= !this.SetVirtualPortKey();
 
-      // Replace the connection if any setting was stored
-      if (anyFailure == true)
+      // Replace the connection only if every edited setting was stored
+      if (anyFailure == false)
       {
         // Remove old connection
         appLogic.DeleteOldConnection(this.CurrentVirtualPort);
@@ -186,8 +186,8 @@ namespace SerialToEthernetConfigurator.ViewModel
       } 
       else
       {
-        // Reached when no edited field was stored. The existing connection is left in place and
-        // the stored values are unchanged.
+        // Reached when an edited field was not stored. The existing connection is left in place and
+        // the stored values stay edited, so Apply can be tried again.
         MessageBox.Show("An error occurred while writing keys to the registry.");
         Log.WriteLine(Log.Verbosity.DEBUG, "An error occurred while writing keys to the registry.");
         Log.WriteLine(Log.Verbosity.DEBUG, ServerAddress);
@@ -205,9 +205,9 @@ namespace SerialToEthernetConfigurator.ViewModel
     /// </summary>
     private bool SetServerAddressKey()
     {
-      // The registry is written only when the value is edited. An unedited value returns false,
-      // which counts as nothing stored.
-      return this.IsServerAddressEdited && appLogic.SetServerAddressKey(this.ServerAddress);
+      // The registry is written only when the value is edited. An unedited value returns true,
+      // as it needs no write.
+      return !this.IsServerAddressEdited || appLogic.SetServerAddressKey(this.ServerAddress);
     }
 
     /// <summary>
@@ -217,7 +217,7 @@ namespace SerialToEthernetConfigurator.ViewModel
     private bool SetPortKey()
     {
       // Uses the number parsed during the last Port validation, not a fresh parse of Port.
-      return this.IsPortEdited && appLogic.SetPortKey(this.intPort);
+      return !this.IsPortEdited || appLogic.SetPortKey(this.intPort);
     }
 
     /// <summary>
@@ -226,7 +226,7 @@ namespace SerialToEthernetConfigurator.ViewModel
     /// </summary>
     private bool SetVirtualPortKey()
     {
-      return this.IsVirtualPortEdited && appLogic.SetCOMPortKey(this.VirtualPort);
+      return !this.IsVirtualPortEdited || appLogic.SetCOMPortKey(this.VirtualPort);
     }
     #endregion
 
@@ -402,8 +402,8 @@ namespace SerialToEthernetConfigurator.ViewModel
         if (value != this.currentPort)
         {
           this.currentPort = value;
-          OnPropertyChanged("CurrentServerAddress");
-          OnPropertyChanged("EditedServerAddress");
+          OnPropertyChanged("CurrentPort");
+          OnPropertyChanged("EditedPort");
           OnPropertyChanged("IsApplyButtonEnabled");
         }
       }

@@ -307,9 +307,10 @@ namespace ZENSATIA.Ubiquity.SEC
 
             for (int i = 0; i < 100; ++i)
             {
-                // The list result is overwritten by the sec_GetParam call that follows; only the
-                // status read is used.
-                sec_GetConnectionsList(ref val);
+                // Only the status read is used; the list goes to its own variable, so that a failed
+                // status read never leaves the list array in val.
+                object list = (int)0;
+                sec_GetConnectionsList(ref list);
                 tag = "status.port.state";
                 sec_GetParam(connectionId, ref tag, ref val);
 
@@ -414,31 +415,33 @@ namespace ZENSATIA.Ubiquity.SEC
 
 
         /// <summary>
-        /// Brings the service to Running from stopped, stop-pending or pause-pending. Other states,
-        /// such as already paused, go straight to the final wait.
+        /// Brings the service to Running from stopped, stop-pending, paused or pause-pending. Other
+        /// states go straight to the final wait.
         /// </summary>
         private void StartService()
         {
-            ServiceController sc = new ServiceController(secServiceName);
- 
-            switch (sc.Status)
+            using (ServiceController sc = new ServiceController(secServiceName))
             {
-                case ServiceControllerStatus.Running:
-                    return;
-                case ServiceControllerStatus.Stopped:
-                    sc.Start();
-                    break;
-                case ServiceControllerStatus.StopPending:
-                    sc.WaitForStatus(ServiceControllerStatus.Stopped, TimeSpan.FromMilliseconds(timeoutMs));
-                    sc.Start();
-                    break;
-                case ServiceControllerStatus.PausePending:
-                    sc.WaitForStatus(ServiceControllerStatus.Paused, TimeSpan.FromMilliseconds(timeoutMs));
-                    sc.Continue();
-                    break;
-            }
+                switch (sc.Status)
+                {
+                    case ServiceControllerStatus.Running:
+                        return;
+                    case ServiceControllerStatus.Stopped:
+                        sc.Start();
+                        break;
+                    case ServiceControllerStatus.StopPending:
+                        sc.WaitForStatus(ServiceControllerStatus.Stopped, TimeSpan.FromMilliseconds(timeoutMs));
+                        sc.Start();
+                        break;
+                    case ServiceControllerStatus.Paused:
+                    case ServiceControllerStatus.PausePending:
+                        sc.WaitForStatus(ServiceControllerStatus.Paused, TimeSpan.FromMilliseconds(timeoutMs));
+                        sc.Continue();
+                        break;
+                }
 
-            sc.WaitForStatus(ServiceControllerStatus.Running, TimeSpan.FromMilliseconds(timeoutMs));
+                sc.WaitForStatus(ServiceControllerStatus.Running, TimeSpan.FromMilliseconds(timeoutMs));
+            }
         }
 
 
