@@ -189,19 +189,18 @@ namespace ZENSATIA.Ubiquity.SEC
         /// </summary>
         private bool CreateAndAddConnection(SECConnectionData connData)
         {
-            int newConnId = -1;
+            int connectionId = -1;
 
-            int connType = (connData.Role == RoleEnum.Server) ?
-                (int)CONNECTION_TYPE.CONNECTION_TYPE_SERVER : (int)CONNECTION_TYPE.CONNECTION_TYPE_CLIENT;
+            CONNECTION_TYPE connType = (connData.Role == RoleEnum.Server) ?
+                CONNECTION_TYPE.CONNECTION_TYPE_SERVER : CONNECTION_TYPE.CONNECTION_TYPE_CLIENT;
 
-            if (!sec_CreateConnection((CONNECTION_TYPE)connType, ref newConnId))
+            if (!sec_CreateConnection(connType, ref connectionId))
             {
                 return false;
             }
 
-            int connectionId = newConnId;
-            object tag = (int)0;
-            object val = (int)0;
+            object tag = 0;
+            object val = 0;
 
             tag = "name";
             // For example Client_COM5. The sec_SetParam results are ignored, so an unknown tag or
@@ -302,14 +301,14 @@ namespace ZENSATIA.Ubiquity.SEC
         /// </summary>
         private bool WaitForPortReady(int connectionId, RoleEnum role)
         {
-            object tag = (int)0;
-            object val = (int)0;
+            object tag = 0;
+            object val = 0;
 
             for (int i = 0; i < 100; ++i)
             {
                 // Only the status read is used; the list goes to its own variable, so that a failed
                 // status read never leaves the list array in val.
-                object list = (int)0;
+                object list = 0;
                 sec_GetConnectionsList(ref list);
                 tag = "status.port.state";
                 sec_GetParam(connectionId, ref tag, ref val);
@@ -478,8 +477,8 @@ namespace ZENSATIA.Ubiquity.SEC
         private int GetConnectionIdFromPortName(string portName)
         {
             object tag;
-            object val = (int)0;
-            object list = (int)0;
+            object val = 0;
+            object list = 0;
             if (sec_GetConnectionsList(ref list))
             {
                 Object[] ids = list as object[];
