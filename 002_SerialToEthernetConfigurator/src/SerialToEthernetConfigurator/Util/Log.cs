@@ -69,32 +69,31 @@ namespace SerialToEthernetConfigurator.Util
             // same files are not coordinated.
             lock (lockObj)
             {
-                String Path = LogPath;
-                DateTime olderDate = new DateTime(1900, 1, 1);
-                int olderFileNum = -1;
+                DateTime latestDate = new DateTime(1900, 1, 1);
+                int latestFileNum = -1;
 
                 // look for the most recent log file to work with
                 for (int i = 0; i < poolSize; ++i)
                 {
-                    String FilePath = Path + "\\log_" + (i + 1) + ".txt";
+                    String FilePath = LogPath + "\\log_" + (i + 1) + ".txt";
                     if (File.Exists(FilePath))
                     {
                         DateTime lastWriteTime = File.GetLastWriteTime(FilePath);
-                        if (DateTime.Compare(lastWriteTime, olderDate) > 0)
+                        if (DateTime.Compare(lastWriteTime, latestDate) > 0)
                         {
-                            olderFileNum = i;
-                            olderDate = lastWriteTime;
+                            latestFileNum = i;
+                            latestDate = lastWriteTime;
                         }
                     }
                 }
 
-                if (olderFileNum == -1)
+                if (latestFileNum == -1)
                 {
                     // no log exists. Use the first one
-                    olderFileNum = 0;
+                    latestFileNum = 0;
                 }
 
-                String filePath = Path + "\\log_" + (olderFileNum + 1) + ".txt";
+                String filePath = LogPath + "\\log_" + (latestFileNum + 1) + ".txt";
                 if (File.Exists(filePath))
                 {
                     FileInfo oFile = new FileInfo(filePath);
@@ -103,12 +102,12 @@ namespace SerialToEthernetConfigurator.Util
                     // log_1 is deleted and reused.
                     if (oFile.Length > maxSize)
                     {
-                        olderFileNum++;
-                        if (olderFileNum == poolSize)
+                        latestFileNum++;
+                        if (latestFileNum == poolSize)
                         {
-                            olderFileNum = 0;
+                            latestFileNum = 0;
                         }
-                        filePath = Path + "\\log_" + (olderFileNum + 1) + ".txt";
+                        filePath = LogPath + "\\log_" + (latestFileNum + 1) + ".txt";
                         File.Delete(filePath);
                     }
                 }
